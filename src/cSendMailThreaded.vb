@@ -64,7 +64,7 @@ Public Class cSendMailThreaded
         Me.m_SmtpServer = Server
         m_ErrorString = "In Process"
         ' Fixed 17-character text taken once at construction, not at send time.
-        Me.m_TimeStamp = Date.Now.ToString("yyyyMMddhhmmssfff")
+        Me.m_TimeStamp = Date.Now.ToString("yyyyMMddHHmmssfff")
         Me.m_SmtpMailer = New Smtp()
         If bDebugMailer = True Then
             Me.m_SmtpMailer.Log.Enabled = True

@@ -73,6 +73,24 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub TimeStampUsesTheTwentyFourHourClock()
+        ' Moves local time to mid-afternoon, where a 12-hour stamp would read twelve hours early.
+        Dim k = (15 - Date.UtcNow.Hour + 24) Mod 24
+        If k > 14 Then k -= 24
+        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(k > 0, "-", "+") & Math.Abs(k))
+        TimeZoneInfo.ClearCachedData()
+        Try
+            Dim before = Date.Now.AddSeconds(-1)
+            Using mailer = NewMailer()
+                Assert.InRange(Date.ParseExact(mailer.TimeStamp, "yyyyMMddHHmmssfff", Globalization.CultureInfo.InvariantCulture), before, Date.Now)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("TZ", Nothing)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MissingAttachmentMakesConstructorThrow()
         Assert.ThrowsAny(Of IOException)(Function() NewMailer(sAttachment:=Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())))
     End Sub
