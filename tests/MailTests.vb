@@ -75,7 +75,7 @@ Public Class MailTests
     <Fact>
     Public Sub TimeStampUsesTheTwentyFourHourClock()
         ' Moves local time to mid-afternoon, where a 12-hour stamp would read twelve hours early.
-        Dim k = (15 - Date.UtcNow.Hour + 24) Mod 24
+        Dim k = 15 - Date.UtcNow.Hour
         If k > 14 Then k -= 24
         Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(k > 0, "-", "+") & Math.Abs(k))
         TimeZoneInfo.ClearCachedData()
