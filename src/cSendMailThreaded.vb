@@ -81,7 +81,7 @@ Public Class cSendMailThreaded
         Me.m_SmtpMailer.SmtpServers.Add(Me.m_SmtpServer)
         ' Only servers built outside SmtpBuildDefaultServer can reach here with an empty name; a
         ' Nothing name throws from this constructor.
-        If Me.m_SmtpServer.Name.Trim.ToString.Length = 0 Then
+        If Me.m_SmtpServer.Name.Trim.Length = 0 Then
             Me.m_SmtpMailer.DnsServers.Autodetect()
         End If
         Me.m_Thread = New Thread(AddressOf RunThread)
@@ -104,10 +104,10 @@ Public Class cSendMailThreaded
     Private Sub RunThread()
         Try
             Me.m_SmtpMailer.Send()
-            Me.m_ErrorString = "" & Now.ToShortTimeString & " : Successfully Sent E-Mail"
+            Me.m_ErrorString = Now.ToShortTimeString & " : Successfully Sent E-Mail"
             m_Succeeded = True
         Catch ex As Exception
-            Me.m_ErrorString = "" & Now.ToShortTimeString & " : Error Sending E-mail: " & ex.Message.ToString
+            Me.m_ErrorString = Now.ToShortTimeString & " : Error Sending E-mail: " & ex.Message
             m_Succeeded = False
         End Try
         ' Completed is set after handlers return, so a handler still reads Completed as False.
